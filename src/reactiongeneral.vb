@@ -376,8 +376,10 @@ Public Class ReactionGeneral
 
                         microrev_Node = RxnElem.Item("equilibrium")
                         ' Equilibrium reactions bypass LoadPowerlaw. Tapproach, its units and the
-                        ' optional equilkeq are read straight from the equilibrium element.
+                        ' optional equilkeq are read straight from the equilibrium element; its
+                        ' keqbasis is the reaction's concentration basis.
                         LoadMicrorev(microrev_Node, ACMReactionTrxn)
+                        If Not microrev_Node.Item("equilkeq") Is Nothing Then ACMReactionTrxn.CBasis.value = microrev_Node.Item("equilkeq").Item("keqbasis").InnerText
 
                     Else
                         ACMReactionTrxn.RxnClass.value = "GLHHW"
@@ -431,10 +433,10 @@ Public Class ReactionGeneral
                         Powerlaw_Node = RxnElem.Item("GLHHW")
                     End If
 
-                    ' Equilibrium reactions whose equilkeq carries a KeqBasis child take no part
-                    ' in the concentration type list and get no RxnConcType entry. Their phase is
-                    ' still added to the active phases below.
-                    If Not RxnElem.Item("equilibrium") Is Nothing AndAlso Not Powerlaw_Node.Item("equilkeq") Is Nothing AndAlso Not Powerlaw_Node.Item("equilkeq").Item("KeqBasis") Is Nothing Then
+                    ' Equilibrium reactions without equilkeq (rigorous Keq) have no concentration
+                    ' basis: they take no part in the concentration type list and get no
+                    ' RxnConcType entry. Their phase is still added to the active phases below.
+                    If Not RxnElem.Item("equilibrium") Is Nothing AndAlso Powerlaw_Node.Item("equilkeq") Is Nothing Then
                         ceq = True
                     Else
                         ceq = False
@@ -442,10 +444,11 @@ Public Class ReactionGeneral
 
                     If ceq = False Then
 
-                        ' The first reaction always creates entry 1 from its concbasis.
+                        ' The first reaction always creates entry 1 from its concbasis, or from the
+                        ' keqbasis of an equilibrium reaction.
                         If ConcType.Count = 0 Then
                             'If ConcType is empty, add concent type to collection and add to value list
-                            NewConcType.CBasis = Powerlaw_Node.Item("concbasis").InnerText
+                            NewConcType.CBasis = If(RxnElem.Item("equilibrium") Is Nothing, Powerlaw_Node.Item("concbasis"), Powerlaw_Node.Item("equilkeq").Item("keqbasis")).InnerText
                             NewConcType.Phase = Powerlaw_Node.Item("reactionphase").InnerText
                             ' NewConcType is a Structure, so Add stores a copy. Reusing the same
                             ' variable for the next entry leaves earlier entries in ConcType
@@ -650,6 +653,9 @@ Public Class ReactionGeneral
                 For Each revord_Node In revspec_Node.GetElementsByTagName("revorder")
 
                     ' The species index of the (i+1) term
+                    ActiveComps = ARTrxn.ActiveCompsRev.value
+                    ActiveComps.AddValues(revord_Node.Item("component").InnerText)
+                    ARTrxn.ActiveCompsRev.value = ActiveComps
                     ARTrxn.ExponentRev(revord_Node.Item("component").InnerText).value = revord_Node.Item("value").InnerText
 
                 Next
@@ -1110,7 +1116,7 @@ Public Class ReactionGeneral
                 ExportMicrorev(xmlDoc, Microrev_Node, ARTrxn)
 
                 Exit Sub
-            ElseIf ARTrxn.RxnClass.value = "PowerLaw" Then
+            ElseIf ARTrxn.RxnClass.value <> "LHHW" Then
                 Powerlaw = ARTrxn.Powerlaw(1)
             Else
                 Powerlaw = ARTrxn.LHHW(1)
