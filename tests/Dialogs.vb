@@ -100,6 +100,19 @@ Public MustInherit Class HostTest
         File.WriteAllText(ModelFile, "<x:reactiongeneral xmlns:x=""http://belnelia.com/reactiongeneral.xsd"">" & content & "</x:reactiongeneral>")
     End Function
 
+    Protected Shared Function Reaction(ByVal name As String, ByVal classElement As String) As String
+        Return "<reaction><name>" & name & "</name><status>Included</status>" &
+            "<reactant><component>CO</component><coefficient>-1</coefficient></reactant>" & classElement & "</reaction>"
+    End Function
+
+    Protected Shared Function Equilibrium(ByVal phase As String, ByVal equilkeq As String) As String
+        Return "<equilibrium><reactionphase>" & phase & "</reactionphase><Tapproach>0</Tapproach><Tapproachunits>K</Tapproachunits>" & equilkeq & "</equilibrium>"
+    End Function
+
+    Protected Shared Function Powerlaw(ByVal phase As String) As String
+        Return "<powerlaw><reactionphase>" & phase & "</reactionphase><concbasis>Molarity</concbasis><reacvol><rateunits>kmol/hr/m3</rateunits></reacvol><preexp>1</preexp><actenergy>0</actenergy></powerlaw>"
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         Console.SetOut(StandardOutput)
         Directory.Delete(Folder, True)

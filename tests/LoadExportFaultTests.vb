@@ -4,21 +4,12 @@
 Public Class LoadExportFaultTests
     Inherits HostTest
 
-    Private Shared Function Reaction(ByVal name As String, ByVal classElement As String) As String
-        Return "<reaction><name>" & name & "</name><status>Included</status>" &
-            "<reactant><component>CO</component><coefficient>-1</coefficient></reactant>" & classElement & "</reaction>"
-    End Function
-
-    Private Shared Function Equilibrium(ByVal phase As String, ByVal equilkeq As String) As String
-        Return "<equilibrium><reactionphase>" & phase & "</reactionphase><Tapproach>0</Tapproach><Tapproachunits>K</Tapproachunits>" & equilkeq & "</equilibrium>"
-    End Function
-
     <Fact>
     Public Sub EquilibriumReactionsTakeTheirKeqBasisOrNoConcentrationType()
         Dim file As String = ModelFile("<name>Equilibria</name>" &
             Reaction("Shift", Equilibrium("Liquid", "<equilkeq><keqbasis>Molarity</keqbasis><A>1</A><B>2</B><C>0</C><D>0</D></equilkeq>")) &
             Reaction("Rigorous", Equilibrium("Vapor", "")) &
-            Reaction("Rate", "<powerlaw><reactionphase>Liquid</reactionphase><concbasis>Molarity</concbasis><reacvol><rateunits>kmol/hr/m3</rateunits></reacvol><preexp>1</preexp><actenergy>0</actenergy></powerlaw>"))
+            Reaction("Rate", Powerlaw("Liquid")))
 
         Assert.Equal("Equilibria", Load(ACMApp, file))
 
