@@ -1,7 +1,6 @@
 ' Stand-in for the host program's automation library AspenCustomModelerLibrary, which can't be had
 ' here. It is not the host: it only holds the component lists and structures that RxnXML reads and
 ' writes, with the members that RxnXML calls, so that its Load and Export jobs can run.
-Imports System.Dynamic
 
 ''' <summary>
 ''' The host application: messages go to standard output.
