@@ -94,6 +94,13 @@ Public MustInherit Class HostTest
         End Using
     End Sub
 
+    ''' <summary>Loads the sample, exports it by name and returns the path of the written file.</summary>
+    Protected Function ExportedSample() As String
+        ExportedSample = Path.Combine(Folder, "exported.xml")
+        Load(ACMApp, Sample)
+        Export("MethanolSynthesis", DialogAnswers.Pick(ExportedSample))
+    End Function
+
     ''' <summary>Writes a reaction model file from the given root's content.</summary>
     Protected Function ModelFile(ByVal content As String) As String
         ModelFile = Path.Combine(Folder, Path.GetRandomFileName() & ".xml")

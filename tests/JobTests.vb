@@ -30,10 +30,7 @@ Public Class JobTests
 
     <Fact>
     Public Sub ExportByNameWritesAFileThatLoadsAgain()
-        Load(ACMApp, Sample)
-        Dim exported As String = Path.Combine(Folder, "exported.xml")
-
-        Export("MethanolSynthesis", DialogAnswers.Pick(exported))
+        Dim exported As String = ExportedSample()
 
         Assert.Contains("Reaction Model MethanolSynthesis exported", Output.ToString())
         Dim host As AspenCustomModeler = NewHost()

@@ -25,10 +25,7 @@ Public Class LoadExportFaultTests
 
     <Fact>
     Public Sub ExportGivesBackReverseOrdersDrivingForcesAndKeqBasis()
-        Load(ACMApp, Sample)
-        Dim exported As String = Path.Combine(Folder, "exported.xml")
-
-        Export("MethanolSynthesis", DialogAnswers.Pick(exported))
+        Dim exported As String = ExportedSample()
 
         Dim xDoc As New XmlDocument
         xDoc.Load(exported)
