@@ -81,9 +81,9 @@ Public Class ReactionGeneral
             ' handler prints its header line only when the count goes from 0 to 1.
             ValidErrCount = 0
 
-            Dim xReader As XmlReader = XmlReader.Create(oDialog1.FileName, xSettings)
-            xDoc.Load(xReader)
-            xReader.Close()
+            Using xReader As XmlReader = XmlReader.Create(oDialog1.FileName, xSettings)
+                xDoc.Load(xReader)
+            End Using
 
             ' The root must have a name element. Its text becomes the structure name used for the
             ' new reaction model.
