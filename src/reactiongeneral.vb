@@ -42,7 +42,7 @@ Public Class ReactionGeneral
         Dim CustomExist As Boolean = False
         Dim EquilibExist As Boolean = False
         Dim GLHHWExist As Boolean = False
-        Dim XmlFileName As String
+        Dim RxnModelName As String
         Dim tmpComp As String
         Dim CmpsInSimExist As Boolean
         Dim ActiveCmpList As Object
@@ -87,7 +87,7 @@ Public Class ReactionGeneral
 
             ' The root must have a name element. Its text becomes the structure name used for the
             ' new reaction model.
-            XmlFileName = xDoc.DocumentElement.Item("name").InnerText
+            RxnModelName = xDoc.DocumentElement.Item("name").InnerText
             If ValidErrCount > 0 Then
                 If MsgBox("The Reaction Model file contains errors. Do you want to try to create the Reaction Model anyway ?", vbExclamation + vbYesNo, "Reaction Model file errors") = vbNo Then
                     ACMApp.Msg("Reaction Model file loading cancelled" & vbCrLf)
@@ -146,7 +146,7 @@ Public Class ReactionGeneral
             ' An empty name means no component list holds all the file's components. Loading stops
             ' before any structure is created.
             If tmpActiveCmps = "" Then
-                msg = "Reaction Model " & XmlFileName & " cannot be loaded because some of the components in the" & vbCrLf
+                msg = "Reaction Model " & RxnModelName & " cannot be loaded because some of the components in the" & vbCrLf
                 msg = msg & "reaction are not present in the simulation. The components in the reaction are: " & vbCrLf
                 For Each tmpComp In ComponentNames
                     msg = msg & "  " & tmpComp & vbCrLf
@@ -160,7 +160,7 @@ Public Class ReactionGeneral
 
             ' AddStruct returns Nothing when the name already exists and the user declines
             ' replacement. The whole load is then skipped and AddedRxnModelName stays empty.
-            ACMRxnModel = AddStruct(ACMApp, XmlFileName, "ARTRxnCfg", "Reactions")
+            ACMRxnModel = AddStruct(ACMApp, RxnModelName, "ARTRxnCfg", "Reactions")
 
 
 
@@ -536,14 +536,14 @@ Public Class ReactionGeneral
 
                 'Once populating reactions is complete, show alert that reactions are loaded
                 If ValidErrCount = 0 Then
-                    ACMApp.Msg(vbCrLf & "Reaction Model " & XmlFileName & " loaded successfully" & vbCrLf)
+                    ACMApp.Msg(vbCrLf & "Reaction Model " & RxnModelName & " loaded successfully" & vbCrLf)
                 Else
-                    ACMApp.Msg(vbCrLf & "Reaction Model " & XmlFileName & " loaded with errors. Please check that the Reaction Model data is correct." & vbCrLf)
+                    ACMApp.Msg(vbCrLf & "Reaction Model " & RxnModelName & " loaded with errors. Please check that the Reaction Model data is correct." & vbCrLf)
                 End If
 
                 ' This is reached only on a completed load. On cancel, missing components or a
                 ' declined replacement, the caller sees the empty string set at the start.
-                AddedRxnModelName = XmlFileName
+                AddedRxnModelName = RxnModelName
 
             End If
 
