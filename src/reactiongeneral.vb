@@ -46,8 +46,8 @@ Public Class ReactionGeneral
         Dim tmpComp As String
         Dim CmpsInSimExist As Boolean
         Dim ActiveCmpList As Object
-        Dim rname As Object
-        Dim rlist As String
+        Dim CmpListName As Object
+        Dim ListComp As String
         Dim ComponentNames As New Collection
         Dim tmpActiveCmps As String = ""
         Dim NCls As Integer
@@ -111,10 +111,10 @@ Public Class ReactionGeneral
 
 
             'Find which component list in simulation matches xml
-            For Each rname In ACMApp.Simulation.Properties.ComponentListNames()
+            For Each CmpListName In ACMApp.Simulation.Properties.ComponentListNames()
 
                 Try
-                    ActiveCmpList = ACMApp.Simulation.Properties.ComponentList(rname).Components()
+                    ActiveCmpList = ACMApp.Simulation.Properties.ComponentList(CmpListName).Components()
 
                 Catch ex As Exception
                     Continue For
@@ -124,9 +124,9 @@ Public Class ReactionGeneral
                 'Check if elements of ComponentNames are present in activecmplist
                 For Each tmpComp In ComponentNames
                     CmpsInSimExist = False
-                    For Each rlist In ActiveCmpList
+                    For Each ListComp In ActiveCmpList
 
-                        If tmpComp = rlist Then
+                        If tmpComp = ListComp Then
                             CmpsInSimExist = True
                             Exit For
                         End If
@@ -138,7 +138,7 @@ Public Class ReactionGeneral
                 Next
 
                 If CmpsInSimExist Then
-                    tmpActiveCmps = rname
+                    tmpActiveCmps = CmpListName
                     Exit For
                 End If
             Next
