@@ -412,7 +412,7 @@ Public Class ReactionGeneral
                 Dim NewConcType As ActiveConcType
                 Dim ConcTypeMember As ActiveConcType
                 Dim phases As Object
-                Dim ceq As Boolean
+                Dim RigorousEquil As Boolean
 
                 phases = ACMRxnModel.NewStringSet()
                 'For each reaction, get unique concentration type combination, add to collection ConcType, if it doesn't exist yet
@@ -437,12 +437,12 @@ Public Class ReactionGeneral
                     ' basis: they take no part in the concentration type list and get no
                     ' RxnConcType entry. Their phase is still added to the active phases below.
                     If Not RxnElem.Item("equilibrium") Is Nothing AndAlso Powerlaw_Node.Item("equilkeq") Is Nothing Then
-                        ceq = True
+                        RigorousEquil = True
                     Else
-                        ceq = False
+                        RigorousEquil = False
                     End If
 
-                    If ceq = False Then
+                    If RigorousEquil = False Then
 
                         ' The first reaction always creates entry 1 from its concbasis, or from the
                         ' keqbasis of an equilibrium reaction.
