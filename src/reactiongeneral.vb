@@ -563,7 +563,7 @@ Public Class ReactionGeneral
     Private Sub LoadPowerlaw(ByRef ARTrxn As Object, ByRef reaction As XmlElement)
 
         Dim Powerlaw_Node As XmlElement
-        Dim frfwrd_Node As XmlNode
+        Dim fwdord_Node As XmlNode
         Dim revord_Node As XmlNode
         Dim revspec_Node As XmlElement
         Dim ActiveComps As Object
@@ -600,13 +600,13 @@ Public Class ReactionGeneral
             ARTrxn.Temp_exp.value = Powerlaw_Node.Item("Tref").Item("Texp").InnerText
         End If
 
-        For Each frfwrd_Node In
+        For Each fwdord_Node In
                 Powerlaw_Node.GetElementsByTagName("forworder")
             '' The coefficient values of the (i+1) terms
             ActiveComps = ARTrxn.ActiveComps.value
-            ActiveComps.AddValues(frfwrd_Node.Item("component").InnerText)
+            ActiveComps.AddValues(fwdord_Node.Item("component").InnerText)
             ARTrxn.ActiveComps.value = ActiveComps
-            ARTrxn.Exponent(frfwrd_Node.Item("component").InnerText).value = frfwrd_Node.Item("value").InnerText
+            ARTrxn.Exponent(fwdord_Node.Item("component").InnerText).value = fwdord_Node.Item("value").InnerText
 
         Next
 
