@@ -34,7 +34,6 @@ Public Class ReactionGeneral
 
         Dim RxnNameSet As Object
         Dim ACMRxnModel As Object = Nothing 'Will point to reaction node in Flowsheet.Reactions
-        Dim ACMReactions As Object
         Dim ReactionName As String  'Reaction name
         Dim ReactionStatus As String 'Reaction Status
         Dim PLExist As Boolean = False 'Powerlaw expression fills parameters 1, 2 ...
@@ -95,7 +94,6 @@ Public Class ReactionGeneral
                 End If
             End If
 
-            ACMReactions = ACMApp.Simulation.Flowsheet
 
 
             'Gather all components in xml and create collection
@@ -854,7 +852,6 @@ Public Class ReactionGeneral
         Dim ReactionName As String
         Dim ReactionStatus As String
         Dim ExportReaction As Boolean
-        Dim RxnType As New Collection
         Dim microrev_Node As XmlNode
         Dim Powerlaw_Node As XmlNode
         Dim adsorptionNode As XmlNode
