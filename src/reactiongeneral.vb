@@ -834,7 +834,7 @@ Public Class ReactionGeneral
     Public Sub AMExport(ByRef ACMApp As AspenCustomModeler, Optional ByVal ReactionModelName As String = "")   'Export reaction data to XML file
 
         Dim xDoc As New XmlDocument()
-        Dim RxnNode As XmlElement 'Reaction node
+        Dim RootNode As XmlElement 'reactiongeneral root node
         Dim Reac As Object
         Dim ReacName As String
         Dim Prod As Object
@@ -936,14 +936,14 @@ Public Class ReactionGeneral
 
                 ' Only the root is namespaced. Child elements from AddXmlElement are created with
                 ' no namespace.
-                RxnNode = xDoc.CreateElement("x", "reactiongeneral", "http://belnelia.com/reactiongeneral.xsd")
+                RootNode = xDoc.CreateElement("x", "reactiongeneral", "http://belnelia.com/reactiongeneral.xsd")
                 xsiAttr = xDoc.CreateAttribute("xmlns:xsi")
                 xsiAttr.Value = "http://www.w3.org/2001/XMLSchema-instance"
-                RxnNode.Attributes.Append(xsiAttr)
-                xDoc.AppendChild(RxnNode)
+                RootNode.Attributes.Append(xsiAttr)
+                xDoc.AppendChild(RootNode)
 
 
-                chldNode = AddXmlElement(xDoc, RxnNode, "name")
+                chldNode = AddXmlElement(xDoc, RootNode, "name")
                 AddXmlText(xDoc, chldNode, tmpReactionModelName)
 
                 RxnModelObject = ACMApp.Simulation.Flowsheet.Reactions.Resolve(tmpReactionModelName)
@@ -956,7 +956,7 @@ Public Class ReactionGeneral
                 For Each ReactionName In RxnNames
 
                     '2a. Create reaction node and write reaction name
-                    RxnChildNode = AddXmlElement(xDoc, RxnNode, "reaction")
+                    RxnChildNode = AddXmlElement(xDoc, RootNode, "reaction")
                     AddXmlText(xDoc, AddXmlElement(xDoc, RxnChildNode, "name"), ReactionName)
 
 
@@ -1020,7 +1020,7 @@ Public Class ReactionGeneral
 
                         ' Appended to the root rather than to the reaction, matching where the
                         ' loader looks for it.
-                        GLHHWNode = AddXmlElement(xDoc, RxnNode, "GLHHW")
+                        GLHHWNode = AddXmlElement(xDoc, RootNode, "GLHHW")
 
                         ExportLHHW(xDoc, RxnModelObject.ClsParam(lNCls).GLHHW(1), GLHHWNode)
 
