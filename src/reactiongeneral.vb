@@ -1066,7 +1066,7 @@ Public Class ReactionGeneral
         Dim forward_node As XmlNode
         Dim reverse_node As XmlNode
         Dim revnode As XmlNode
-        Dim presunit_node As XmlNode
+        Dim child_node As XmlNode
         Dim Powerlaw As Object
 
         AddXmlText(xmlDoc, AddXmlElement(xmlDoc, PL_LHHW_Node, "reactionphase"), CStr(ARTrxn.Phase.value))
@@ -1078,27 +1078,27 @@ Public Class ReactionGeneral
         AddXmlText(xmlDoc, AddXmlElement(xmlDoc, PL_LHHW_Node, "presunits"), CStr(ARTrxn.PresUnit.value))
 
         If ARTrxn.RBasis.value = "Reac-Vol" Then
-            presunit_node = AddXmlElement(xmlDoc, PL_LHHW_Node, "reacvol")
-            AddXmlText(xmlDoc, AddXmlElement(xmlDoc, presunit_node, "rateunits"), CStr(ARTrxn.RateUnitVol.value))
+            child_node = AddXmlElement(xmlDoc, PL_LHHW_Node, "reacvol")
+            AddXmlText(xmlDoc, AddXmlElement(xmlDoc, child_node, "rateunits"), CStr(ARTrxn.RateUnitVol.value))
         Else
-            presunit_node = AddXmlElement(xmlDoc, PL_LHHW_Node, "catwt")
-            AddXmlText(xmlDoc, AddXmlElement(xmlDoc, presunit_node, "rateunits"), CStr(ARTrxn.RateUnitCatWt.value))
+            child_node = AddXmlElement(xmlDoc, PL_LHHW_Node, "catwt")
+            AddXmlText(xmlDoc, AddXmlElement(xmlDoc, child_node, "rateunits"), CStr(ARTrxn.RateUnitCatWt.value))
         End If
         AddXmlDouble(xmlDoc, AddXmlElement(xmlDoc, PL_LHHW_Node, "preexp"), CDbl(ARTrxn.Pre_exp.value))
         AddXmlDouble(xmlDoc, AddXmlElement(xmlDoc, PL_LHHW_Node, "actenergy"), CDbl(ARTrxn.Act_Energy.value))
 
         If ARTrxn.KMethod.value = "Reference" Then
-            presunit_node = AddXmlElement(xmlDoc, PL_LHHW_Node, "Tref")
-            AddXmlDouble(xmlDoc, AddXmlElement(xmlDoc, presunit_node, "value"), CDbl(ARTrxn.Tref.value))
-            AddXmlText(xmlDoc, AddXmlElement(xmlDoc, presunit_node, "units"), CStr(ARTrxn.Tref.units))
-            AddXmlDouble(xmlDoc, AddXmlElement(xmlDoc, presunit_node, "Texp"), CDbl(ARTrxn.Temp_exp.value))
+            child_node = AddXmlElement(xmlDoc, PL_LHHW_Node, "Tref")
+            AddXmlDouble(xmlDoc, AddXmlElement(xmlDoc, child_node, "value"), CDbl(ARTrxn.Tref.value))
+            AddXmlText(xmlDoc, AddXmlElement(xmlDoc, child_node, "units"), CStr(ARTrxn.Tref.units))
+            AddXmlDouble(xmlDoc, AddXmlElement(xmlDoc, child_node, "Texp"), CDbl(ARTrxn.Temp_exp.value))
         End If
 
         '' The coefficient values of the (i+1) terms
         For Each activecmp In ARTrxn.ActiveComps.value
-            presunit_node = AddXmlElement(xmlDoc, PL_LHHW_Node, "forworder")
-            AddXmlText(xmlDoc, AddXmlElement(xmlDoc, presunit_node, "component"), activecmp)
-            AddXmlDouble(xmlDoc, AddXmlElement(xmlDoc, presunit_node, "value"), CDbl(ARTrxn.Exponent(activecmp).value))
+            child_node = AddXmlElement(xmlDoc, PL_LHHW_Node, "forworder")
+            AddXmlText(xmlDoc, AddXmlElement(xmlDoc, child_node, "component"), activecmp)
+            AddXmlDouble(xmlDoc, AddXmlElement(xmlDoc, child_node, "value"), CDbl(ARTrxn.Exponent(activecmp).value))
         Next
 
         'Add reversible and irreversible reaction
@@ -1136,9 +1136,9 @@ Public Class ReactionGeneral
 
 
             For Each activecmp In ARTrxn.ActiveCompsrev.value
-                presunit_node = AddXmlElement(xmlDoc, revspec_node, "revorder")
-                AddXmlText(xmlDoc, AddXmlElement(xmlDoc, presunit_node, "component"), activecmp)
-                AddXmlDouble(xmlDoc, AddXmlElement(xmlDoc, presunit_node, "value"), CDbl(ARTrxn.ExponentRev(activecmp).value))
+                child_node = AddXmlElement(xmlDoc, revspec_node, "revorder")
+                AddXmlText(xmlDoc, AddXmlElement(xmlDoc, child_node, "component"), activecmp)
+                AddXmlDouble(xmlDoc, AddXmlElement(xmlDoc, child_node, "value"), CDbl(ARTrxn.ExponentRev(activecmp).value))
             Next
 
         End If
@@ -1213,7 +1213,7 @@ Public Class ReactionGeneral
     ''' </summary>
     Private Sub ExportCustom(ByVal xmlDoc As XmlDocument, ByVal Custom_Node As XmlNode, ByRef ARTrxn As Object)
 
-        Dim presunit_node As XmlNode
+        Dim child_node As XmlNode
         Dim CustomObj As Object
         Dim customvarsnode As XmlNode
         Dim varnamelist As Object
@@ -1231,11 +1231,11 @@ Public Class ReactionGeneral
         AddXmlText(xmlDoc, AddXmlElement(xmlDoc, Custom_Node, "presunits"), CStr(ARTrxn.PresUnit.value))
 
         If ARTrxn.RBasis.value = "Reac-Vol" Then
-            presunit_node = AddXmlElement(xmlDoc, Custom_Node, "reacvol")
-            AddXmlText(xmlDoc, AddXmlElement(xmlDoc, presunit_node, "rateunits"), CStr(ARTrxn.RateUnitVol.value))
+            child_node = AddXmlElement(xmlDoc, Custom_Node, "reacvol")
+            AddXmlText(xmlDoc, AddXmlElement(xmlDoc, child_node, "rateunits"), CStr(ARTrxn.RateUnitVol.value))
         Else
-            presunit_node = AddXmlElement(xmlDoc, Custom_Node, "catwt")
-            AddXmlText(xmlDoc, AddXmlElement(xmlDoc, presunit_node, "rateunits"), CStr(ARTrxn.RateUnitCatWt.value))
+            child_node = AddXmlElement(xmlDoc, Custom_Node, "catwt")
+            AddXmlText(xmlDoc, AddXmlElement(xmlDoc, child_node, "rateunits"), CStr(ARTrxn.RateUnitCatWt.value))
         End If
 
         AddXmlText(xmlDoc, AddXmlElement(xmlDoc, Custom_Node, "rateexpression"), CStr(CustomObj.RateExpression.value))
@@ -1248,17 +1248,17 @@ Public Class ReactionGeneral
 
         For Each Varname In varnamelist
 
-            presunit_node = AddXmlElement(xmlDoc, customvarsnode, "customvar")
-            AddXmlText(xmlDoc, AddXmlElement(xmlDoc, presunit_node, "varname"), Varname)
+            child_node = AddXmlElement(xmlDoc, customvarsnode, "customvar")
+            AddXmlText(xmlDoc, AddXmlElement(xmlDoc, child_node, "varname"), Varname)
 
-            AddXmlDouble(xmlDoc, AddXmlElement(xmlDoc, presunit_node, "varvalue"), CDbl(CustomObj.CustomVars(Varname).varvalue.value))
-            AddXmlText(xmlDoc, AddXmlElement(xmlDoc, presunit_node, "varunits"), CStr(CustomObj.CustomVars(Varname).varunits.value))
-            AddXmlText(xmlDoc, AddXmlElement(xmlDoc, presunit_node, "vartype"), CStr(CustomObj.CustomVars(Varname).vartype.value))
-            AddXmlText(xmlDoc, AddXmlElement(xmlDoc, presunit_node, "varphase"), CStr(CustomObj.CustomVars(Varname).varphase.value))
+            AddXmlDouble(xmlDoc, AddXmlElement(xmlDoc, child_node, "varvalue"), CDbl(CustomObj.CustomVars(Varname).varvalue.value))
+            AddXmlText(xmlDoc, AddXmlElement(xmlDoc, child_node, "varunits"), CStr(CustomObj.CustomVars(Varname).varunits.value))
+            AddXmlText(xmlDoc, AddXmlElement(xmlDoc, child_node, "vartype"), CStr(CustomObj.CustomVars(Varname).vartype.value))
+            AddXmlText(xmlDoc, AddXmlElement(xmlDoc, child_node, "varphase"), CStr(CustomObj.CustomVars(Varname).varphase.value))
 
-            AddXmlText(xmlDoc, AddXmlElement(xmlDoc, presunit_node, "vareqn"), CStr(CustomObj.CustomVars(Varname).vareqn.value))
+            AddXmlText(xmlDoc, AddXmlElement(xmlDoc, child_node, "vareqn"), CStr(CustomObj.CustomVars(Varname).vareqn.value))
 
-            AddXmlText(xmlDoc, AddXmlElement(xmlDoc, presunit_node, "varcomp"), CStr(CustomObj.CustomVars(Varname).varcomp.value))
+            AddXmlText(xmlDoc, AddXmlElement(xmlDoc, child_node, "varcomp"), CStr(CustomObj.CustomVars(Varname).varcomp.value))
 
 
         Next
