@@ -1320,19 +1320,19 @@ Public Class ReactionGeneral
         ' Function to delete structure if it already exists and replace it with new one if required.
 
         Dim NewStruct As Object
-        Dim AllStructContainers As Object
+        Dim Folder As Object
         Dim FoundContainer As Boolean
         Dim StructureFound As Boolean
         Dim AStruct As Object
-        Dim madd As Object
+        Dim StructContainer As Object
 
         FoundContainer = False
         StructureFound = False
-        For Each madd In ACMApp.Simulation.Flowsheet.StructureContainers
+        For Each StructContainer In ACMApp.Simulation.Flowsheet.StructureContainers
             ' Container names are compared case-insensitively.
-            If StrComp(madd.Name, FolderName, CompareMethod.Text) = 0 Then
+            If StrComp(StructContainer.Name, FolderName, CompareMethod.Text) = 0 Then
                 FoundContainer = True
-                AllStructContainers = madd
+                Folder = StructContainer
                 Exit For
             End If
         Next
@@ -1340,11 +1340,11 @@ Public Class ReactionGeneral
         If Not FoundContainer Then
             'If container doesn't exist, add it. Then resolve the container by its name
             ACMApp.Simulation.Flowsheet.AddStructureContainer(FolderName)
-            AllStructContainers = ACMApp.Simulation.Flowsheet.Resolve(FolderName)
+            Folder = ACMApp.Simulation.Flowsheet.Resolve(FolderName)
 
         Else
             'If container exists, look in container for structure needed
-            For Each AStruct In AllStructContainers.structures
+            For Each AStruct In Folder.structures
                 ' Structure names are also compared case-insensitively, so a name differing only
                 ' in case counts as existing.
                 If StrComp(AStruct.Name, StructureName, CompareMethod.Text) = 0 Then
@@ -1358,11 +1358,11 @@ Public Class ReactionGeneral
             'If the structure exists ask what to do. If replace, remove structure and create new one
             If MsgBox(StructureName & " already exists. Do you want to replace it ?", vbExclamation + vbYesNo, StructureName & " Exists") = vbYes Then
                 ' The old structure is removed before the new one is added under the same name.
-                AllStructContainers.RemoveStructure(StructureName)
-                NewStruct = AllStructContainers.AddStructure(StructureType, StructureName)
+                Folder.RemoveStructure(StructureName)
+                NewStruct = Folder.AddStructure(StructureType, StructureName)
             End If
         Else
-            NewStruct = AllStructContainers.AddStructure(StructureType, StructureName)
+            NewStruct = Folder.AddStructure(StructureType, StructureName)
         End If
 
         Return NewStruct
